@@ -82,11 +82,6 @@ Public Class MainWindow
         ComboBox1.SelectedIndex = 0
     End Sub
     Private Sub ComboBox1_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs) Handles ComboBox1.SelectionChanged
-        If SystemImage.Source Is Nothing Then
-            Button4.IsEnabled = False
-        Else
-            Button4.IsEnabled = True
-        End If
         ' Clearing the list raises this handler with no selected item. The resulting exception is
         ' swallowed by the outer catch.
         Try
@@ -173,6 +168,11 @@ Public Class MainWindow
             End Try
         Catch ex As Exception
         End Try
+        If SystemImage.Source Is Nothing Then
+            Button4.IsEnabled = False
+        Else
+            Button4.IsEnabled = True
+        End If
     End Sub
 
     Private Sub Button2_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Button2.Click
