@@ -88,27 +88,28 @@ Public Class MainWindow
             ' Keeps only the first character, the drive letter, because every list entry starts
             ' with the drive name. For example, "C:\ System Fixed (NTFS)" gives "C".
             SelectedDrive = ComboBox1.SelectedItem.ToString.Remove(1)
-            Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Classes\Applications\Explorer.exe\Drives\" & SelectedDrive & "\DefaultIcon")
+            Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Classes\Applications\Explorer.exe\Drives\" & SelectedDrive & "\DefaultIcon").Close()
             Try
-                Dim Key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Classes\Applications\Explorer.exe\Drives\" & SelectedDrive & "\DefaultIcon")
-                ' Label1 holds a double-quote character. Removing it turns a stored value like
-                ' "C:\x\a.dll",5 into C:\x\a.dll,5. A missing value throws here, and so does an
-                ' empty one at the Remove below, and either case falls through to the drive-type
-                ' fallback.
-                Dim icon = New String(Key.GetValue("").ToString.Replace(Label1.Content, "").ToCharArray)
-                Dim Icons = New Icons
-                Icons.crnicon.SelectedIndex = -1
-                Icons.Iconbox.Text = icon.Remove(icon.IndexOf(","))
-                Icons.LoadIcons((Icons.Iconbox.Text))
-                Dim Klinge = icon.Remove(0, icon.IndexOf(",") + 1)
-                ' The index text after the comma selects the icon by its position in the loaded
-                ' list. Text that isn't numeric, or is out of range, throws and falls to the
-                ' fallback.
-                Dim dr As ComboBoxItem = Icons.crnicon.Items(Klinge)
-                Dim cusicon As Image = dr.Content
-                SystemImage.Source = cusicon.Source
-                SystemImage.ToolTip = Icons.Iconbox.Text & ", " & Klinge
-                Icons.Close()
+                Using Key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Classes\Applications\Explorer.exe\Drives\" & SelectedDrive & "\DefaultIcon")
+                    ' Label1 holds a double-quote character. Removing it turns a stored value like
+                    ' "C:\x\a.dll",5 into C:\x\a.dll,5. A missing value throws here, and so does an
+                    ' empty one at the Remove below, and either case falls through to the drive-type
+                    ' fallback.
+                    Dim icon = New String(Key.GetValue("").ToString.Replace(Label1.Content, "").ToCharArray)
+                    Dim Icons = New Icons
+                    Icons.crnicon.SelectedIndex = -1
+                    Icons.Iconbox.Text = icon.Remove(icon.IndexOf(","))
+                    Icons.LoadIcons((Icons.Iconbox.Text))
+                    Dim Klinge = icon.Remove(0, icon.IndexOf(",") + 1)
+                    ' The index text after the comma selects the icon by its position in the loaded
+                    ' list. Text that isn't numeric, or is out of range, throws and falls to the
+                    ' fallback.
+                    Dim dr As ComboBoxItem = Icons.crnicon.Items(Klinge)
+                    Dim cusicon As Image = dr.Content
+                    SystemImage.Source = cusicon.Source
+                    SystemImage.ToolTip = Icons.Iconbox.Text & ", " & Klinge
+                    Icons.Close()
+                End Using
             Catch
                 ' When the stored icon cannot be read, a built-in icon is chosen by drive type.
                 ' The order of checks matters: optical drives come first, and the system drive is
@@ -178,10 +179,11 @@ Public Class MainWindow
     Private Sub Button2_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Button2.Click
         If MsgBox("This will set the default icon to selected drive. Proceed?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
             Try
-                Dim userkey = Registry.CurrentUser.OpenSubKey("Software\Classes\Applications\Explorer.exe\Drives\" & SelectedDrive & "\DefaultIcon", True)
-                ' Writing an empty value makes the next read fail to parse, so the selection
-                ' handler shows the drive-type default icon.
-                userkey.SetValue("", "")
+                Using userkey = Registry.CurrentUser.OpenSubKey("Software\Classes\Applications\Explorer.exe\Drives\" & SelectedDrive & "\DefaultIcon", True)
+                    ' Writing an empty value makes the next read fail to parse, so the selection
+                    ' handler shows the drive-type default icon.
+                    userkey.SetValue("", "")
+                End Using
                 If My.Computer.FileSystem.GetDriveInfo(SelectedDrive).DriveType = IO.DriveType.CDRom Then
                     Dim Icons = New Icons
                     Icons.crnicon.SelectedIndex = -1
@@ -253,13 +255,14 @@ Public Class MainWindow
             Try
                 ' Relies on the key created when the drive was selected. If it doesn't exist,
                 ' OpenSubKey returns Nothing and SetValue throws into the catch.
-                Dim userkey = Registry.CurrentUser.OpenSubKey("Software\Classes\Applications\Explorer.exe\Drives\" & SelectedDrive & "\DefaultIcon", True)
-                Dim usertip As String = UserImage.ToolTip
-                ' Rebuilds the stored form from a tooltip like "C:\x\a.dll, 5", giving
-                ' "C:\x\a.dll",5. The +2 skips both the comma and the space that the tooltip
-                ' format puts after it.
-                Dim iconstrings = Label1.Content & usertip.Remove(usertip.IndexOf(",")) & Label1.Content & "," & usertip.Remove(0, usertip.IndexOf(",") + 2)
-                userkey.SetValue("", iconstrings, RegistryValueKind.String)
+                Using userkey = Registry.CurrentUser.OpenSubKey("Software\Classes\Applications\Explorer.exe\Drives\" & SelectedDrive & "\DefaultIcon", True)
+                    Dim usertip As String = UserImage.ToolTip
+                    ' Rebuilds the stored form from a tooltip like "C:\x\a.dll, 5", giving
+                    ' "C:\x\a.dll",5. The +2 skips both the comma and the space that the tooltip
+                    ' format puts after it.
+                    Dim iconstrings = Label1.Content & usertip.Remove(usertip.IndexOf(",")) & Label1.Content & "," & usertip.Remove(0, usertip.IndexOf(",") + 2)
+                    userkey.SetValue("", iconstrings, RegistryValueKind.String)
+                End Using
                 SystemImage.Source = UserImage.Source
                 MsgBox("Icon changed")
             Catch ex As Exception
