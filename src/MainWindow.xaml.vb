@@ -97,18 +97,21 @@ Public Class MainWindow
                     ' fallback.
                     Dim icon = New String(Key.GetValue("").ToString.Replace(Label1.Content, "").ToCharArray)
                     Dim Icons = New Icons
-                    Icons.crnicon.SelectedIndex = -1
-                    Icons.Iconbox.Text = icon.Remove(icon.IndexOf(","))
-                    Icons.LoadIcons((Icons.Iconbox.Text))
-                    Dim Klinge = icon.Remove(0, icon.IndexOf(",") + 1)
-                    ' The index text after the comma selects the icon by its position in the loaded
-                    ' list. Text that isn't numeric, or is out of range, throws and falls to the
-                    ' fallback.
-                    Dim dr As ComboBoxItem = Icons.crnicon.Items(Klinge)
-                    Dim cusicon As Image = dr.Content
-                    SystemImage.Source = cusicon.Source
-                    SystemImage.ToolTip = Icons.Iconbox.Text & ", " & Klinge
-                    Icons.Close()
+                    Try
+                        Icons.crnicon.SelectedIndex = -1
+                        Icons.Iconbox.Text = icon.Remove(icon.IndexOf(","))
+                        Icons.LoadIcons((Icons.Iconbox.Text))
+                        Dim Klinge = icon.Remove(0, icon.IndexOf(",") + 1)
+                        ' The index text after the comma selects the icon by its position in the loaded
+                        ' list. Text that isn't numeric, or is out of range, throws and falls to the
+                        ' fallback.
+                        Dim dr As ComboBoxItem = Icons.crnicon.Items(Klinge)
+                        Dim cusicon As Image = dr.Content
+                        SystemImage.Source = cusicon.Source
+                        SystemImage.ToolTip = Icons.Iconbox.Text & ", " & Klinge
+                    Finally
+                        Icons.Close()
+                    End Try
                 End Using
             Catch
                 ' When the stored icon cannot be read, a built-in icon is chosen by drive type.
