@@ -171,6 +171,9 @@ Public Class MainWindow
 
             End Try
         Catch ex As Exception
+            ' No icon could be shown for this selection, so the previous drive's icon is cleared.
+            SystemImage.Source = Nothing
+            SystemImage.ToolTip = "Your current drive icon will be shown here."
         End Try
         If SystemImage.Source Is Nothing Then
             Button4.IsEnabled = False
