@@ -306,11 +306,11 @@ Public Class MainWindow
         drag = False
     End Sub
 
-    Private Sub Label8_MouseLeftButtonUp(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Label8.MouseDoubleClick
+    Private Sub Label8_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Label8.MouseDoubleClick
         Process.Start("http://www.drivetools.example")
     End Sub
 
-    Private Sub Label7_MouseLeftButtonUp(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Label7.MouseDoubleClick
+    Private Sub Label7_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Label7.MouseDoubleClick
         credits.Show()
     End Sub
 
@@ -318,7 +318,7 @@ Public Class MainWindow
         Label7.FontStyle = Windows.FontStyles.Italic
     End Sub
 
-    Private Sub Label7_MouseEnter_1(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles Label7.MouseEnter
+    Private Sub Label7_MouseEnter(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles Label7.MouseEnter
         Label7.FontStyle = Windows.FontStyles.Normal
         ' Ends any drag when the pointer reaches the link label, so the window stops following the
         ' cursor.
