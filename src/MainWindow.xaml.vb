@@ -9,7 +9,7 @@ Public Class MainWindow
     ''' <summary>
     ''' Shared, so one timer serves every MainWindow instance, and its handler must also be Shared.
     ''' </summary>
-    Shared WithEvents timera As New System.Windows.Forms.Timer
+    Shared WithEvents memoryTimer As New System.Windows.Forms.Timer
     Dim drag As Boolean
     Dim mousex As Integer
     Dim mousey As Integer
@@ -29,14 +29,14 @@ Public Class MainWindow
             Catch ex As Exception
             End Try
         Next
-        timera.Interval = 1500
-        timera.Start()
+        memoryTimer.Interval = 1500
+        memoryTimer.Start()
     End Sub
     ''' <summary>
     ''' Every 1.5 seconds this forces a collection and runs finalizers first, so the memory they
     ''' release can be trimmed.
     ''' </summary>
-    Private Shared Sub timeraa_tick(ByVal myObject As Object, ByVal myEventArgs As EventArgs) Handles timera.Tick
+    Private Shared Sub memoryTimer_Tick(ByVal myObject As Object, ByVal myEventArgs As EventArgs) Handles memoryTimer.Tick
         Try
             System.GC.Collect()
             System.GC.WaitForPendingFinalizers()
