@@ -101,14 +101,14 @@ Public Class MainWindow
                         Icons.crnicon.SelectedIndex = -1
                         Icons.Iconbox.Text = icon.Remove(icon.IndexOf(","))
                         Icons.LoadIcons((Icons.Iconbox.Text))
-                        Dim Klinge = icon.Remove(0, icon.IndexOf(",") + 1)
+                        Dim iconIndex = icon.Remove(0, icon.IndexOf(",") + 1)
                         ' The index text after the comma selects the icon by its position in the loaded
                         ' list. Text that isn't numeric, or is out of range, throws and falls to the
                         ' fallback.
-                        Dim dr As ComboBoxItem = Icons.crnicon.Items(Klinge)
+                        Dim dr As ComboBoxItem = Icons.crnicon.Items(iconIndex)
                         Dim cusicon As Image = dr.Content
                         SystemImage.Source = cusicon.Source
-                        SystemImage.ToolTip = Icons.Iconbox.Text & ", " & Klinge
+                        SystemImage.ToolTip = Icons.Iconbox.Text & ", " & iconIndex
                     Finally
                         Icons.Close()
                     End Try
