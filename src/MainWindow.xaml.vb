@@ -100,7 +100,7 @@ Public Class MainWindow
                     Try
                         Icons.crnicon.SelectedIndex = -1
                         Icons.Iconbox.Text = icon.Remove(icon.IndexOf(","))
-                        Icons.LoadIcons((Icons.Iconbox.Text))
+                        Icons.LoadIcons(Icons.Iconbox.Text)
                         Dim iconIndex = icon.Remove(0, icon.IndexOf(",") + 1)
                         ' The index text after the comma selects the icon by its position in the loaded
                         ' list. Text that isn't numeric, or is out of range, throws and falls to the
@@ -121,7 +121,7 @@ Public Class MainWindow
                     Dim Icons = New Icons
                     Icons.crnicon.SelectedIndex = -1
                     Icons.Iconbox.Text = "C:\Windows\System32\Imageres.dll"
-                    Icons.LoadIcons((Icons.Iconbox.Text))
+                    Icons.LoadIcons(Icons.Iconbox.Text)
                     Dim dr As ComboBoxItem = Icons.crnicon.Items(32)
                     Dim Cusicon As Image = dr.Content
                     SystemImage.Source = Cusicon.Source
@@ -131,7 +131,7 @@ Public Class MainWindow
                     Dim Icons = New Icons
                     Icons.crnicon.SelectedIndex = -1
                     Icons.Iconbox.Text = "C:\Windows\System32\Imageres.dll"
-                    Icons.LoadIcons((Icons.Iconbox.Text))
+                    Icons.LoadIcons(Icons.Iconbox.Text)
                     Dim dr As ComboBoxItem = Icons.crnicon.Items(31)
                     Dim Cusicon As Image = dr.Content
                     SystemImage.ToolTip = "Your current drive icon will be shown here."
@@ -141,7 +141,7 @@ Public Class MainWindow
                     Dim Icons = New Icons
                     Icons.crnicon.SelectedIndex = -1
                     Icons.Iconbox.Text = "C:\Windows\System32\Imageres.dll"
-                    Icons.LoadIcons((Icons.Iconbox.Text))
+                    Icons.LoadIcons(Icons.Iconbox.Text)
                     Dim dr As ComboBoxItem = Icons.crnicon.Items(29)
                     Dim Cusicon As Image = dr.Content
                     SystemImage.Source = Cusicon.Source
@@ -151,7 +151,7 @@ Public Class MainWindow
                     Dim Icons = New Icons
                     Icons.crnicon.SelectedIndex = -1
                     Icons.Iconbox.Text = "C:\Windows\System32\Imageres.dll"
-                    Icons.LoadIcons((Icons.Iconbox.Text))
+                    Icons.LoadIcons(Icons.Iconbox.Text)
                     Dim dr As ComboBoxItem = Icons.crnicon.Items(27)
                     Dim Cusicon As Image = dr.Content
                     SystemImage.Source = Cusicon.Source
@@ -161,7 +161,7 @@ Public Class MainWindow
                     Dim Icons = New Icons
                     Icons.crnicon.SelectedIndex = -1
                     Icons.Iconbox.Text = "C:\Windows\System32\Imageres.dll"
-                    Icons.LoadIcons((Icons.Iconbox.Text))
+                    Icons.LoadIcons(Icons.Iconbox.Text)
                     Dim dr As ComboBoxItem = Icons.crnicon.Items(30)
                     Dim Cusicon As Image = dr.Content
                     SystemImage.Source = Cusicon.Source
@@ -194,7 +194,7 @@ Public Class MainWindow
                     Dim Icons = New Icons
                     Icons.crnicon.SelectedIndex = -1
                     Icons.Iconbox.Text = "C:\Windows\System32\Imageres.dll"
-                    Icons.LoadIcons((Icons.Iconbox.Text))
+                    Icons.LoadIcons(Icons.Iconbox.Text)
                     Dim dr As ComboBoxItem = Icons.crnicon.Items(32)
                     Dim Cusicon As Image = dr.Content
                     SystemImage.Source = Cusicon.Source
@@ -204,7 +204,7 @@ Public Class MainWindow
                     Dim Icons = New Icons
                     Icons.crnicon.SelectedIndex = -1
                     Icons.Iconbox.Text = "C:\Windows\System32\Imageres.dll"
-                    Icons.LoadIcons((Icons.Iconbox.Text))
+                    Icons.LoadIcons(Icons.Iconbox.Text)
                     Dim dr As ComboBoxItem = Icons.crnicon.Items(31)
                     Dim Cusicon As Image = dr.Content
                     SystemImage.Source = Cusicon.Source
@@ -214,7 +214,7 @@ Public Class MainWindow
                     Dim Icons = New Icons
                     Icons.crnicon.SelectedIndex = -1
                     Icons.Iconbox.Text = "C:\Windows\System32\Imageres.dll"
-                    Icons.LoadIcons((Icons.Iconbox.Text))
+                    Icons.LoadIcons(Icons.Iconbox.Text)
                     Dim dr As ComboBoxItem = Icons.crnicon.Items(29)
                     Dim Cusicon As Image = dr.Content
                     SystemImage.Source = Cusicon.Source
@@ -224,7 +224,7 @@ Public Class MainWindow
                     Dim Icons = New Icons
                     Icons.crnicon.SelectedIndex = -1
                     Icons.Iconbox.Text = "C:\Windows\System32\Imageres.dll"
-                    Icons.LoadIcons((Icons.Iconbox.Text))
+                    Icons.LoadIcons(Icons.Iconbox.Text)
                     Dim dr As ComboBoxItem = Icons.crnicon.Items(27)
                     Dim Cusicon As Image = dr.Content
                     SystemImage.Source = Cusicon.Source
@@ -234,7 +234,7 @@ Public Class MainWindow
                     Dim Icons = New Icons
                     Icons.crnicon.SelectedIndex = -1
                     Icons.Iconbox.Text = "C:\Windows\System32\Imageres.dll"
-                    Icons.LoadIcons((Icons.Iconbox.Text))
+                    Icons.LoadIcons(Icons.Iconbox.Text)
                     Dim dr As ComboBoxItem = Icons.crnicon.Items(30)
                     Dim Cusicon As Image = dr.Content
                     SystemImage.Source = Cusicon.Source
