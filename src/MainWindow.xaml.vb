@@ -95,7 +95,7 @@ Public Class MainWindow
                     ' "C:\x\a.dll",5 into C:\x\a.dll,5. A missing value throws here, and so does an
                     ' empty one at the Remove below, and either case falls through to the drive-type
                     ' fallback.
-                    Dim icon = New String(Key.GetValue("").ToString.Replace(Label1.Content, "").ToCharArray)
+                    Dim icon = Key.GetValue("").ToString.Replace(Label1.Content, "")
                     Dim Icons = New Icons
                     Try
                         Icons.crnicon.SelectedIndex = -1
