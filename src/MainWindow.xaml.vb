@@ -88,9 +88,9 @@ Public Class MainWindow
             ' Keeps only the first character, the drive letter, because every list entry starts
             ' with the drive name. For example, "C:\ System Fixed (NTFS)" gives "C".
             SelectedDrive = ComboBox1.SelectedItem.ToString.Remove(1)
-            Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Classes\Applications\Explorer.exe\Drives\" & SelectedDrive & "\DefaultIcon").Close()
+            Registry.CurrentUser.CreateSubKey("Software\Classes\Applications\Explorer.exe\Drives\" & SelectedDrive & "\DefaultIcon").Close()
             Try
-                Using Key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Classes\Applications\Explorer.exe\Drives\" & SelectedDrive & "\DefaultIcon")
+                Using Key As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Classes\Applications\Explorer.exe\Drives\" & SelectedDrive & "\DefaultIcon")
                     ' Label1 holds a double-quote character. Removing it turns a stored value like
                     ' "C:\x\a.dll",5 into C:\x\a.dll,5. A missing value throws here, and so does an
                     ' empty one at the Remove below, and either case falls through to the drive-type
